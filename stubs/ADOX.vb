@@ -61,9 +61,10 @@ Namespace Global.ADOX
             Using command As New SqliteCommand("SELECT m.name, p.name FROM sqlite_master AS m, pragma_table_info(m.name) AS p WHERE m.type = 'table'", mCatalog.ActiveConnection),
                   reader As SqliteDataReader = command.ExecuteReader()
                 While reader.Read()
-                    If list.Count = 0 OrElse list.Last().Name <> reader.GetString(0) Then
-                        list.Add(New Table With {.Name = reader.GetString(0), .ParentCatalog = mCatalog,
-                                 .Type = If(reader.GetString(0).StartsWith("sqlite_"), "SYSTEM TABLE", "TABLE")})
+                    Dim name As String = reader.GetString(0)
+                    If list.Count = 0 OrElse list.Last().Name <> name Then
+                        list.Add(New Table With {.Name = name, .ParentCatalog = mCatalog,
+                                 .Type = If(name.StartsWith("sqlite_"), "SYSTEM TABLE", "TABLE")})
                     End If
                     list.Last().Columns.Append(reader.GetString(1))
                 End While
