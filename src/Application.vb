@@ -168,7 +168,7 @@ Public Class Application
 
         If primaryKeys IsNot Nothing AndAlso primaryKeys.Length > 0 Then
             For Each key As DataColumn In primaryKeys
-                updateWhereText.Append(" AND " & key.ColumnName & "=@" & key.ColumnName)
+                updateWhereText.Append(" AND [" & key.ColumnName & "]=@" & key.ColumnName)
                 updateCommand.Parameters.Add(CreateParameter("@" & key.ColumnName, key.DataType, -1, key.ColumnName))
                 deleteCommand.Parameters.Add(CreateParameter("@" & key.ColumnName, key.DataType, -1, key.ColumnName))
             Next
@@ -277,7 +277,7 @@ Public Class Application
         ' the primary key must be present
         If primaryKeys IsNot Nothing AndAlso primaryKeys.Length > 0 Then
             For Each key As DataColumn In primaryKeys
-                updateWhereText.Append(" AND " & key.ColumnName & "=@" & key.ColumnName)
+                updateWhereText.Append(" AND [" & key.ColumnName & "]=@" & key.ColumnName)
                 updateCommand.Parameters.Add(CreateParameter("@" & key.ColumnName, key.DataType, -1, key.ColumnName))
             Next
         Else
@@ -326,7 +326,7 @@ Public Class Application
 
         If primaryKeys IsNot Nothing AndAlso primaryKeys.Length > 0 Then
             For Each key As DataColumn In primaryKeys
-                whereText.Append(" AND " & key.ColumnName & "=@" & key.ColumnName)
+                whereText.Append(" AND [" & key.ColumnName & "]=@" & key.ColumnName)
                 deleteCommand.Parameters.Add(CreateParameter("@" & key.ColumnName, key.DataType, -1, key.ColumnName))
             Next
         Else
@@ -469,7 +469,7 @@ Public Class Application
                         tbl.Columns.Append(colName, ADOX.DataTypeEnum.adVarWChar, CInt(size))
                         tbl.Columns(colName).Attributes = ADOX.ColumnAttributesEnum.adColNullable
                     Case "Long"
-                        tbl.Columns.Append(colName, ADOX.DataTypeEnum.adSmallInt, CInt(size))
+                        tbl.Columns.Append(colName, ADOX.DataTypeEnum.adInteger, CInt(size))
                         tbl.Columns(colName).Attributes = ADOX.ColumnAttributesEnum.adColNullable
                     Case "Integer"
                         tbl.Columns.Append(colName, ADOX.DataTypeEnum.adInteger, CInt(size))
@@ -482,6 +482,8 @@ Public Class Application
             CAT.Tables.Append(tbl)
 
         Next
+
+        CAT.ActiveConnection.Close()
 
     End Sub
 
@@ -523,6 +525,8 @@ Public Class Application
             If tableElement IsNot Nothing Then DSElement.Add(tableElement)
 
         Next
+
+        importCatalog.ActiveConnection.Close()
 
         Return DSElement.ToString
 
@@ -643,6 +647,10 @@ Public Class Application
             paramType = OleDbType.Boolean
         ElseIf dbType.Equals(GetType(Decimal)) Then
             paramType = OleDbType.Decimal
+        ElseIf dbType.Equals(GetType(Double)) Then
+            paramType = OleDbType.Double
+        ElseIf dbType.Equals(GetType(Date)) Then
+            paramType = OleDbType.Date
         Else
             paramType = OleDbType.VarChar
         End If

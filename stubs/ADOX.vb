@@ -8,7 +8,6 @@ Imports Microsoft.Data.Sqlite
 Namespace Global.ADOX
 
     Friend Enum DataTypeEnum
-        adSmallInt = 2
         adInteger = 3
         adDouble = 5
         adVarWChar = 202
@@ -102,8 +101,6 @@ Namespace Global.ADOX
         Friend ReadOnly Property SqlType As String
             Get
                 Select Case Type
-                    Case DataTypeEnum.adSmallInt
-                        Return "SMALLINT"
                     Case DataTypeEnum.adInteger
                         Return "INTEGER"
                     Case DataTypeEnum.adDouble

@@ -9,6 +9,8 @@ Namespace Global.System.Data.OleDb
 
     Friend Enum OleDbType
         [Integer] = 3
+        [Double] = 5
+        [Date] = 7
         [Boolean] = 11
         IUnknown = 13
         [Decimal] = 14
@@ -172,7 +174,7 @@ Namespace Global.System.Data.OleDb
             Select Case dataType
                 Case OleDbType.Integer, OleDbType.Boolean
                     Return SqliteType.Integer
-                Case OleDbType.Decimal
+                Case OleDbType.Decimal, OleDbType.Double
                     Return SqliteType.Real
                 Case Else
                     Return SqliteType.Text

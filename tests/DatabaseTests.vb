@@ -46,6 +46,8 @@ Public Class DatabaseTests
         Dim schema As XElement = XElement.Parse(server.GetDBSchema(file))
         Assert.Equal({"Pipes: Name Internal_Diameter", "Sizes: Wall_Thickness Count"},
                      schema.Elements("Table").Select(Function(t) t.@Name & ": " & String.Join(" ", t.Elements("Column").Select(Function(c) c.@Name))))
+        ' a Long column takes values beyond 16 bits
+        Assert.True(server.Execute("INSERT INTO Sizes (Wall_Thickness) VALUES (100000)"))
     End Sub
 
     <Fact>
