@@ -635,7 +635,7 @@ Public Class Application
 
     End Function
 
-    Private Function CreateParameter(paraterName As String, dbType As Type, size As Integer, sourceColumn As String) As IDataParameter
+    Private Function CreateParameter(parameterName As String, dbType As Type, size As Integer, sourceColumn As String) As IDataParameter
 
 
         Dim paramType As OleDbType = OleDbType.IUnknown
@@ -654,7 +654,7 @@ Public Class Application
         Else
             paramType = OleDbType.VarChar
         End If
-        param = New OleDbParameter(paraterName, paramType, size, sourceColumn)
+        param = New OleDbParameter(parameterName, paramType, size, sourceColumn)
 
         Return param
 
