@@ -497,7 +497,6 @@ Public Class Application
     <ComVisible(True)>
     Public Function GetDBSchema(strDataBaseFile As String) As String
 
-        Dim DBList As New List(Of String)
         Dim importCatalog = GetImportCatalog(strDataBaseFile)
         Dim DSElement As XElement = New XElement("DBSchema",
                                                  New XAttribute("DatabaseName",
