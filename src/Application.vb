@@ -257,11 +257,11 @@ Public Class Application
                 ' OLEDB doesn't accept these kind of columns because of the point. It interprets as a property granularity
                 ' For this reason the columns must be re-named
 
-                If column.ColumnName.ToString = My.Resources.Caption_Internal_Diameter & vbCrLf & "(mm)" Or
-                    column.ColumnName.ToString = My.Resources.Caption_Internal_Diameter & vbCrLf & "(inch)" Then
+                If column.ColumnName = My.Resources.Caption_Internal_Diameter & vbCrLf & "(mm)" Or
+                    column.ColumnName = My.Resources.Caption_Internal_Diameter & vbCrLf & "(inch)" Then
                     column.ColumnName = "Internal_Diameter"
-                ElseIf column.ColumnName.ToString = My.Resources.Caption_Wall_Thickness & vbCrLf & "(mm)" Or
-                    column.ColumnName.ToString = My.Resources.Caption_Wall_Thickness & vbCrLf & "(inch)" Then
+                ElseIf column.ColumnName = My.Resources.Caption_Wall_Thickness & vbCrLf & "(mm)" Or
+                    column.ColumnName = My.Resources.Caption_Wall_Thickness & vbCrLf & "(inch)" Then
                     column.ColumnName = "Wall_Thickness"
                 End If
 
@@ -374,11 +374,11 @@ Public Class Application
 
         For Each column As DataColumn In table.Columns
             'check backward compatibility
-            If column.ColumnName.ToString = My.Resources.Caption_Internal_Diameter & vbCrLf & "(mm)" Or
-                column.ColumnName.ToString = My.Resources.Caption_Internal_Diameter & vbCrLf & "(inch)" Then
+            If column.ColumnName = My.Resources.Caption_Internal_Diameter & vbCrLf & "(mm)" Or
+                column.ColumnName = My.Resources.Caption_Internal_Diameter & vbCrLf & "(inch)" Then
                 column.ColumnName = "Internal_Diameter"
-            ElseIf column.ColumnName.ToString = My.Resources.Caption_Wall_Thickness & vbCrLf & "(mm)" Or
-                column.ColumnName.ToString = My.Resources.Caption_Wall_Thickness & vbCrLf & "(inch)" Then
+            ElseIf column.ColumnName = My.Resources.Caption_Wall_Thickness & vbCrLf & "(mm)" Or
+                column.ColumnName = My.Resources.Caption_Wall_Thickness & vbCrLf & "(inch)" Then
                 column.ColumnName = "Wall_Thickness"
             End If
 
