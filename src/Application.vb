@@ -695,7 +695,7 @@ Public Class Application
     Private Function GetExportCatalog(DSElement As XElement) As ADOX.Catalog
 
         Dim strFileName As String = DSElement.Attribute("DatabaseName").Value
-        Dim blnClearDB As Integer = If(DSElement.Attribute("ClearDatabase").Value.ToLower.Equals("true"), 1, 0)
+        Dim blnClearDB As Boolean = DSElement.Attribute("ClearDatabase").Value.ToLower.Equals("true")
 
         Dim strOleStr As String
 
@@ -703,7 +703,7 @@ Public Class Application
 
         Dim CAT = New ADOX.Catalog
 
-        If blnClearDB = 1 Then
+        If blnClearDB Then
             Try
                 If File.Exists(strFileName) = True Then
                     File.Delete(strFileName)
